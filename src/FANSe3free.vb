@@ -112,11 +112,19 @@ Module FANSe3free
         Dim readcovlen As Short
     End Structure
 
+    Sub Main()
+        ShowWelcomeMessage()
+        DetectExpire()
+        'check whether the time has expire on this build
+
+        Run(Environment.GetCommandLineArgs)
+    End Sub
+
     ''' <summary>
     ''' The order here matters. Parse the arguments, cap the cores, build the powers of 4, load the
     ''' reference, then count and fill the index. Only after that is each dataset file mapped.
     ''' </summary>
-    Sub Main()
+    Sub Run(ByVal argv() As String)
         Dim fastaname As String
         Dim i As Integer
         Dim fn As String
@@ -139,11 +147,6 @@ Module FANSe3free
         bitmask(2) = 48
         bitmask(3) = 192
 
-        ShowWelcomeMessage()
-        DetectExpire()
-        'check whether the time has expire on this build
-
-        Dim argv() As String = Environment.GetCommandLineArgs
         Dim argc As Integer = argv.GetUpperBound(0)
 
 
@@ -768,14 +771,6 @@ Module FANSe3free
                                              End If
                                          Next kk
                                      End Sub)
-                        Dim fs As New IO.FileStream("旧版.id", IO.FileMode.Create)
-                        Dim sw As New IO.StreamWriter(fs)
-                        For k = 0 To 500000
-                            sw.WriteLine(k.ToString & vbTab & b(k).ToString)
-                        Next k
-                        sw.Close()
-                        fs.Close()
-                        Stop
                         Parallel.For(0, refLen(i) - seedlen + 1, options,
                                      Sub(jj)
                                          Dim seedcode As Integer = b(jj)
