@@ -263,6 +263,8 @@ Module FANSe3free
                             OneBatch = True
                         Case "--mask"
                             MaskToggle = True
+                        Case "--batchmode"
+                            BatchModeToggle = True
 
                     End Select
             End Select
@@ -288,16 +290,16 @@ Module FANSe3free
             ' shifted up by one, and configN shrinks so the path line is not processed as a file.
             If config(0).ToLower.StartsWith("path=") Then
                 path = config(0).Substring(5)
-                If path.EndsWith("\") = False Then path += "\"
+                If path.EndsWith(IO.Path.DirectorySeparatorChar) = False Then path += IO.Path.DirectorySeparatorChar
                 For i = 1 To configN
                     config(i - 1) = path & config(i)
                 Next
                 configN -= 1
             Else
-                ' Entries with no backslash are taken as relative to the folder of the list file.
+                ' Entries with no folder separator are taken as relative to the folder of the list file.
                 path = GetFilePath(datasetFN)
                 For i = 0 To configN
-                    If config(i).Contains("\") = False Then config(i) = path & "\" & config(i)
+                    If config(i).Contains(IO.Path.DirectorySeparatorChar) = False Then config(i) = IO.Path.Combine(path, config(i))
                 Next
             End If
 
@@ -307,7 +309,7 @@ Module FANSe3free
 
             If outputFN <> "" Then
                 outputPath = outputFN
-                If outputPath.EndsWith("\") = False Then outputPath += "\"
+                If outputPath.EndsWith(IO.Path.DirectorySeparatorChar) = False Then outputPath += IO.Path.DirectorySeparatorChar
             End If
 
         Else 'single file mode

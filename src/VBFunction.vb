@@ -248,8 +248,8 @@ Module VBFunction
     End Function
     Public Function GetFileNameWithoutPath(ByVal fn As String) As String
         If IsNothing(fn) Then Return ""
-        ' Only '\' is treated as a separator.
-        Dim k As Integer = fn.LastIndexOf("\")
+        ' IO.Path.DirectorySeparatorChar ('\' on Windows, '/' on Linux) is the separator.
+        Dim k As Integer = fn.LastIndexOf(IO.Path.DirectorySeparatorChar)
         If k >= 0 Then
             Return Mid(fn, k + 2)
         Else
@@ -268,9 +268,9 @@ Module VBFunction
     End Function
     Public Function GetFilePath(ByVal fn As String) As String
         If IsNothing(fn) Then Return ""
-        Dim k As Integer = fn.LastIndexOf("\")
+        Dim k As Integer = fn.LastIndexOf(IO.Path.DirectorySeparatorChar)
         If k >= 0 Then
-            ' The returned folder has no trailing '\': "C:\x\a.txt" gives "C:\x".
+            ' The returned folder has no trailing separator: "C:\x\a.txt" gives "C:\x".
             Return VBLeft(fn, k)
         Else
             Return ""
@@ -278,9 +278,9 @@ Module VBFunction
     End Function
     Public Function GetFileNameWithPathWOExt(ByVal fn As String) As String
         Dim s As String = GetFilePath(fn)
-        ' Without a folder part, the result is the bare name rather than one starting with '\'.
+        ' Without a folder part, the result is the bare name rather than one starting with a separator.
         If s = "" Then Return GetFileNameWithoutPathExt(fn)
-        Return s & "\" & GetFileNameWithoutPathExt(fn)
+        Return s & IO.Path.DirectorySeparatorChar & GetFileNameWithoutPathExt(fn)
     End Function
     ''' <summary>
     ''' Creates path if it is missing. Otherwise it deletes the folder's contents but keeps the
