@@ -34,11 +34,8 @@ Public Class PathAndBatchTests
 
     <Fact>
     Sub BatchModeMapsEachListedDatasetAndReportsMissingOnes()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
-        Dim d As String = NewFolder()
-        WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
-        Dim randoms As List(Of Cut) = Nothing
-        Dim cuts As List(Of Cut) = StandardReads(refs, randoms)
+        Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
+        Dim d As String = WriteStandard(cuts, randoms, "")
         Directory.CreateDirectory("sets")
         WriteReads(Path.Combine("sets", "a.fq"), "FASTQ", cuts.Take(6))
         WriteReads(Path.Combine("sets", "b.fa"), "FASTA", cuts.Skip(6))
@@ -47,8 +44,8 @@ Public Class PathAndBatchTests
         Dim output As String = RunMapper("-Rref.fa", "-D" & Path.Combine("sets", "list.txt"), "--batchmode", "-S10")
 
         Assert.Contains("File doesn't exist!", output)
-        AssertHits(ReadHits(Path.Combine("sets", "a-ref.fanse3")), cuts.Take(6), {"r1", "r2"})
-        AssertHits(ReadHits(Path.Combine("sets", "b-ref.fanse3")), cuts.Skip(6), {"r1", "r2"})
+        AssertHits(ReadHits(Path.Combine("sets", "a-ref.fanse3")), cuts.Take(6), RefHeaders)
+        AssertHits(ReadHits(Path.Combine("sets", "b-ref.fanse3")), cuts.Skip(6), RefHeaders)
 
         ' A path= first line is put before every entry, and -O names the output folder.
         Directory.CreateDirectory("out")
@@ -56,7 +53,7 @@ Public Class PathAndBatchTests
         output = RunMapper("-Rref.fa", "-Dlist2.txt", "--batchmode", "-Oout", "-S10")
 
         Assert.Contains("File doesn't exist!", output)
-        AssertHits(ReadHits(Path.Combine("out", "a-ref.fanse3")), cuts.Take(6), {"r1", "r2"})
-        AssertHits(ReadHits(Path.Combine("out", "b-ref.fanse3")), cuts.Skip(6), {"r1", "r2"})
+        AssertHits(ReadHits(Path.Combine("out", "a-ref.fanse3")), cuts.Take(6), RefHeaders)
+        AssertHits(ReadHits(Path.Combine("out", "b-ref.fanse3")), cuts.Skip(6), RefHeaders)
     End Sub
 End Class

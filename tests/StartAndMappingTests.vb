@@ -1,20 +1,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class StartAndMappingTests
-    Shared ReadOnly RefHeaders() As String = {"chrA first test record", "chrB second test record"}
-
-    ''' <summary>
-    ''' Writes ref.fa and reads.fq (the standard cuts, then the random reads) in a new working folder.
-    ''' </summary>
-    Shared Function WriteStandard(ByRef cuts As List(Of Cut), ByRef randoms As List(Of Cut)) As String
-        Dim refs() As String = MakeRefs(1, 2, 30000)
-        Dim d As String = NewFolder()
-        WriteFastaRef("ref.fa", RefHeaders, refs)
-        cuts = StandardReads(refs, randoms)
-        WriteReads("reads.fq", "FASTQ", cuts.Concat(randoms))
-        Return d
-    End Function
-
     <Fact>
     Sub MapsFastqReadsOntoFastaReference()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
@@ -28,6 +14,24 @@ Public Class StartAndMappingTests
         Assert.Contains("Reference sequence (-R): ref.fa", log)
         Assert.Contains("Errors allowed (-E): 3", log)
         Assert.Contains("Seed length (-S): 14", log)
+    End Sub
+
+    ''' <summary>
+    ''' Hits are kept from the first base of a reference to its last, on both strands.
+    ''' </summary>
+    <Fact>
+    Sub ReadsAtReferenceEndsMap()
+        Dim refs() As String = MakeRefs(1, 2, 30000)
+        NewFolder()
+        WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
+        Dim reads As New List(Of Cut) From {
+            CutRead("startF", refs, 0, 0, 50, False, 1), CutRead("startR", refs, 1, 0, 53, True, 51),
+            CutRead("endF", refs, 1, 29950, 50, False, 49), CutRead("endR", refs, 0, 29947, 53, True, 0)}
+        WriteReads("reads.fq", "FASTQ", reads)
+
+        RunMapper("-Rref.fa", "-Dreads.fq", "-S10")
+
+        AssertHits(ReadHits("reads-ref.fanse3"), reads, {"r1", "r2"})
     End Sub
 
     <Fact>

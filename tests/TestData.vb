@@ -68,6 +68,21 @@ Public Module TestData
         Return cuts
     End Function
 
+    Public ReadOnly RefHeaders() As String = {"chrA first test record", "chrB second test record"}
+
+    ''' <summary>
+    ''' Writes ref.fa (two 30 kb records headed by RefHeaders) and, unless format is "", the
+    ''' standard cuts then the random reads as reads.fq or reads.fa in a new working folder.
+    ''' </summary>
+    Public Function WriteStandard(ByRef cuts As List(Of Cut), ByRef randoms As List(Of Cut), Optional ByVal format As String = "FASTQ") As String
+        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim d As String = NewFolder()
+        WriteFastaRef("ref.fa", RefHeaders, refs)
+        cuts = StandardReads(refs, randoms)
+        If format <> "" Then WriteReads(If(format = "FASTQ", "reads.fq", "reads.fa"), format, cuts.Concat(randoms))
+        Return d
+    End Function
+
     Public Function MakeRefs(ByVal seed As Integer, ByVal n As Integer, ByVal len As Integer) As String()
         Dim rnd As New Random(seed)
         Dim refs(n - 1) As String
