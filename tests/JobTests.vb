@@ -4,14 +4,17 @@
 ''' </summary>
 Public Class JobTests
     Shared Function Renamed(ByVal reads As IEnumerable(Of Cut)) As List(Of Cut)
-        Return reads.Select(Function(c, i) New Cut With {.Name = (i + 1).ToString, .Seq = c.Seq, .RefIndex = c.RefIndex,
-                                                          .Pos = c.Pos, .Mismatches = c.Mismatches, .Reverse = c.Reverse}).ToList
+        Return reads.Select(Function(c, i)
+                                Dim r As Cut = c.Copy
+                                r.Name = (i + 1).ToString
+                                Return r
+                            End Function).ToList
     End Function
 
     <Fact>
     Sub ReadFormatsGiveTheSameHits()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
-        WriteStandard(cuts, randoms, "")
+        WriteStandard(cuts, randoms, False)
         Dim all As List(Of Cut) = cuts.Concat(randoms).ToList
         WriteReads("fa.fa", "FASTA", all)
         WriteReads("nuc.txt", "NUC", all)
@@ -33,7 +36,7 @@ Public Class JobTests
 
     <Fact>
     Sub UniqueSendsTiesToMultimapFile()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         refs(1) = refs(1).Substring(0, 20000) & refs(0).Substring(5000, 100) & refs(1).Substring(20100)
         NewFolder()
         WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
@@ -58,8 +61,8 @@ Public Class JobTests
     <Fact>
     Sub IndelReadsMapOnlyWithIndelSwitch()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
-        WriteStandard(cuts, randoms, "")
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        WriteStandard(cuts, randoms, False)
+        Dim refs() As String = StandardRefs()
         Dim del As String = refs(0).Substring(4000, 25) & refs(0).Substring(4027, 25)
         Dim ins As String = refs(1).Substring(9000, 24) & "GG" & refs(1).Substring(9024, 24)
         WriteReads("reads.fq", "FASTQ", {New Cut With {.Name = "del", .Seq = del}, New Cut With {.Name = "ins", .Seq = ins},
@@ -86,15 +89,19 @@ Public Class JobTests
     <Fact>
     Sub TrimCutsReadsBeforeMapping()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
-        WriteStandard(cuts, randoms, "")
+        WriteStandard(cuts, randoms, False)
         Dim reads As New List(Of Cut)(cuts)
         reads.Add(New Cut With {.Name = "short", .Seq = "ACG"})
         WriteReads("reads.fq", "FASTQ", reads)
 
         RunMapper("-Rref.fa", "-Dreads.fq", "-S10", "-T5,40")
 
-        Dim trimmed = cuts.Select(Function(c) New Cut With {.Name = c.Name, .Seq = c.Seq.Substring(5, 40), .RefIndex = c.RefIndex,
-                                                            .Pos = c.Pos + 5, .Mismatches = c.Mismatches, .Reverse = c.Reverse})
+        Dim trimmed = cuts.Select(Function(c)
+                                      Dim t As Cut = c.Copy
+                                      t.Seq = c.Seq.Substring(5, 40)
+                                      t.Pos += 5
+                                      Return t
+                                  End Function)
         AssertHits(ReadHits("reads-ref.fanse3"), trimmed, RefHeaders)
         Assert.Equal({"short" & vbTab & "G"}, File.ReadAllLines("reads-ref.unmapped"))
     End Sub
@@ -130,7 +137,7 @@ Public Class JobTests
         AssertHits(ReadHits("reads-ref.fanse3"), cuts.Where(Function(c) c.Mismatches = 0), RefHeaders)
 
         ' 5% of 50 bases allows 2 mismatches (2.5 rounds to even), 5% of 90 bases allows 4 (4.5).
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         Dim reads As New List(Of Cut) From {
             CutRead("s2", refs, 0, 100, 50, False, 5, 25), CutRead("s3", refs, 0, 300, 50, False, 5, 25, 45),
             CutRead("l4", refs, 1, 500, 90, True, 5, 25, 45, 65), CutRead("l5", refs, 1, 700, 90, True, 5, 25, 45, 65, 85)}
@@ -143,7 +150,7 @@ Public Class JobTests
 
     <Fact>
     Sub MaskTurnsLowerCaseReferenceIntoN()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         refs(0) = refs(0).Substring(0, 10000) & refs(0).Substring(10000, 200).ToLower & refs(0).Substring(10200)
         NewFolder()
         WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
@@ -194,8 +201,8 @@ Public Class JobTests
     <Fact>
     Sub SeedLengthAndLongestRead()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
-        WriteStandard(cuts, randoms, "")
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        WriteStandard(cuts, randoms, False)
+        Dim refs() As String = StandardRefs()
         Dim reads As New List(Of Cut)(cuts)
         reads.Add(CutRead("long", refs, 1, 20000, 1500, True, 100, 700, 1400))
         reads.Add(CutRead("short", refs, 0, 20000, 11, False))

@@ -1,7 +1,7 @@
 Public Class PathAndBatchTests
     <Fact>
     Sub ReferenceFolderNamesReferencesByFileName()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         NewFolder()
         Directory.CreateDirectory("refdir")
         File.WriteAllText(Path.Combine("refdir", "chrA"), refs(0))
@@ -17,7 +17,7 @@ Public Class PathAndBatchTests
 
     <Fact>
     Sub OutputGoesBesideReadsGivenWithFolders()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         Dim d As String = NewFolder()
         Directory.CreateDirectory("refs")
         Directory.CreateDirectory("data")
@@ -35,7 +35,7 @@ Public Class PathAndBatchTests
     <Fact>
     Sub BatchModeMapsEachListedDatasetAndReportsMissingOnes()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
-        Dim d As String = WriteStandard(cuts, randoms, "")
+        Dim d As String = WriteStandard(cuts, randoms, False)
         Directory.CreateDirectory("sets")
         WriteReads(Path.Combine("sets", "a.fq"), "FASTQ", cuts.Take(6))
         WriteReads(Path.Combine("sets", "b.fa"), "FASTA", cuts.Skip(6))

@@ -21,7 +21,7 @@ Public Class StartAndMappingTests
     ''' </summary>
     <Fact>
     Sub ReadsAtReferenceEndsMap()
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+        Dim refs() As String = StandardRefs()
         NewFolder()
         WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
         Dim reads As New List(Of Cut) From {

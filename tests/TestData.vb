@@ -7,6 +7,10 @@ Public Module TestData
         Public Name, Seq As String
         Public RefIndex, Pos, Mismatches As Integer
         Public Reverse As Boolean
+
+        Public Function Copy() As Cut
+            Return DirectCast(MemberwiseClone(), Cut)
+        End Function
     End Class
 
     Public Class Hit
@@ -71,25 +75,24 @@ Public Module TestData
     Public ReadOnly RefHeaders() As String = {"chrA first test record", "chrB second test record"}
 
     ''' <summary>
-    ''' Writes ref.fa (two 30 kb records headed by RefHeaders) and, unless format is "", the
-    ''' standard cuts then the random reads as reads.fq or reads.fa in a new working folder.
+    ''' Writes ref.fa (StandardRefs headed by RefHeaders) and, if withReads, the standard cuts
+    ''' then the random reads as reads.fq in a new working folder.
     ''' </summary>
-    Public Function WriteStandard(ByRef cuts As List(Of Cut), ByRef randoms As List(Of Cut), Optional ByVal format As String = "FASTQ") As String
-        Dim refs() As String = MakeRefs(1, 2, 30000)
+    Public Function WriteStandard(ByRef cuts As List(Of Cut), ByRef randoms As List(Of Cut), Optional ByVal withReads As Boolean = True) As String
+        Dim refs() As String = StandardRefs()
         Dim d As String = NewFolder()
         WriteFastaRef("ref.fa", RefHeaders, refs)
         cuts = StandardReads(refs, randoms)
-        If format <> "" Then WriteReads(If(format = "FASTQ", "reads.fq", "reads.fa"), format, cuts.Concat(randoms))
+        If withReads Then WriteReads("reads.fq", "FASTQ", cuts.Concat(randoms))
         Return d
     End Function
 
-    Public Function MakeRefs(ByVal seed As Integer, ByVal n As Integer, ByVal len As Integer) As String()
-        Dim rnd As New Random(seed)
-        Dim refs(n - 1) As String
-        For i = 0 To n - 1
-            refs(i) = RandomSeq(rnd, len)
-        Next
-        Return refs
+    ''' <summary>
+    ''' A new copy of the two 30 kb references that every test maps onto (seed 1).
+    ''' </summary>
+    Public Function StandardRefs() As String()
+        Dim rnd As New Random(1)
+        Return {RandomSeq(rnd, 30000), RandomSeq(rnd, 30000)}
     End Function
 
     ''' <summary>
