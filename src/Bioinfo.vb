@@ -627,7 +627,8 @@ Public Module Bioinfo
         Dim i As Integer, j As Integer
         Dim FASTQ() As FASTAstru
 
-        ' Here the whole file is read once into memory to set Ende to a count of '@' characters.
+        ' Here the whole file is read once into memory to set Ende to its line count over four,
+        ' because a quality line can hold '@' too.
         If Ende = 0 Then
             fs = New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             sr = New StreamReader(fs)
@@ -636,11 +637,12 @@ Public Module Bioinfo
             j = 0
             i = -1
             Do
-                i = line.IndexOf("@", i + 1)
-                If i > 0 Then j += 1
+                i = line.IndexOf(vbLf, i + 1)
+                If i >= 0 Then j += 1
             Loop While i >= 0
 
-            Ende = j
+            ' A last line without a line break still counts.
+            Ende = (j + 3) \ 4
 
             line = ""
             sr.Close()
@@ -662,7 +664,7 @@ Public Module Bioinfo
             If line.StartsWith("@") Then j += 1
             If j = Anfang Then Exit Do
             ' If the file ends before record Anfang, a single empty record is returned.
-            If sr.EndOfStream Then Return New FASTAstru(0) {}
+            If sr.EndOfStream Then sr.Close() : Return New FASTAstru(0) {}
         Loop
 
         j = 0
@@ -828,7 +830,7 @@ Public Module Bioinfo
         sr.Dispose()
         fs.Dispose()
 
-        ReDim sequ(imax)
+        ReDim sequ(imax - 1)
 
         fs = New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         sr = New StreamReader(fs)
@@ -949,7 +951,7 @@ Public Module Bioinfo
             Return r
         End If
         '所需要的临时量
-        Dim rSortedByGene() As UCSCrefFlatFormat = r
+        Dim rSortedByGene() As UCSCrefFlatFormat = r.Clone
         Dim rSortedColl(imax) As String
         Dim rSortedNR() As Boolean = New Boolean(imax) {}
         Dim nimax As Integer
@@ -1330,7 +1332,7 @@ Public Module Bioinfo
         imax = asc.GetUpperBound(0)
         found = False
         For i = 0 To imax
-            If asc(i) = Asc("""") Then
+            If asc(i) = Strings.Asc("""") Then
                 quoteBegin = i
                 found = True
                 Exit For
@@ -1349,7 +1351,7 @@ Public Module Bioinfo
         found = False
 
         For i = imax To quoteBegin + 1 Step -1
-            If asc(i) = Asc("""") Then
+            If asc(i) = Strings.Asc("""") Then
                 quoteEnd = i
                 found = True
                 Exit For
@@ -1357,7 +1359,7 @@ Public Module Bioinfo
         Next
 
         If Not found Then
-            quoteEnd = imax
+            quoteEnd = imax + 1
         End If
 
         If quoteEnd - quoteBegin = 1 Then
@@ -1409,6 +1411,9 @@ Public Module Bioinfo
                 Return PrefilterOneRead
             End If
             seq = Mid(seq, CropFirst + 1)
+            qual = Mid(qual, CropFirst + 1)
+            seqUB = Text.Encoding.ASCII.GetBytes(seq.ToUpper)
+            qualB = Text.Encoding.ASCII.GetBytes(qual)
             L = seq.Length
         End If
 
@@ -1860,14 +1865,14 @@ Public Module Bioinfo
         Dim i, v As Integer
 
         For i = 0 To imax
-            Select Case n
+            Select Case d(i)
                 Case 84, 116, 85, 117 : v = 0     'TtUu
                 Case 67, 99 : v = 1
                 Case 65, 97 : v = 2
                 Case 71, 103 : v = 3
                 Case Else : v = 0
             End Select
-            p += v * (imax - i)
+            p += v * 4 ^ (imax - i)
         Next
         Return p
 
@@ -2446,10 +2451,12 @@ Public Module Bioinfo
         bs2(0) = b2(j - 1)
         bsq1(0) = c4(i - 1)
 
+        ' The loop stores the letters of every cell it leaves, the end cell's among them, so it
+        ' starts at slot 0.
         Dim itera, iter, iterq As Integer
-        itera = 1
-        iter = 1
-        iterq = 1
+        itera = 0
+        iter = 0
+        iterq = 0
 
         Do While scoreMatrix(i, j) > 0
 
@@ -2622,11 +2629,13 @@ Public Module Bioinfo
         bsq1(0) = c3(i - 1)
         bsq2(0) = c4(j - 1)
 
+        ' The loop stores the letters of every cell it leaves, the end cell's among them, so it
+        ' starts at slot 0.
         Dim itera, iter, iterq, iterq2 As Integer
-        itera = 1
-        iter = 1
-        iterq = 1
-        iterq2 = 1
+        itera = 0
+        iter = 0
+        iterq = 0
+        iterq2 = 0
 
         Do While scoreMatrix(i, j) > 0
 
@@ -3555,7 +3564,7 @@ Public Module Bioinfo
             bs1 = ReverseByteArray(bs1)
             bs2 = ReverseByteArray(bs2)
 
-            Dim bs1o() As Byte = bs1
+            Dim bs1o() As Byte = bs1.Clone
             Dim ambiguity As Boolean = False
             For i = 0 To p - 1
                 If bs1(i) > 32 Then
@@ -3873,7 +3882,7 @@ Public Module Bioinfo
             bs1 = ReverseByteArray(bs1)
             bs2 = ReverseByteArray(bs2)
 
-            Dim bs1o() As Byte = bs1
+            Dim bs1o() As Byte = bs1.Clone
             Dim ambiguity As Boolean = False
             For i = 0 To p - 1
                 If bs1(i) > 32 Then
@@ -4169,11 +4178,13 @@ Public Module Bioinfo
         bq1(0) = bsq1(i - 1)
         bq2(0) = bsq2(j - 1)
 
+        ' The loop stores the letters of every cell it leaves, the end cell's among them, so it
+        ' starts at slot 0.
         Dim itera, iter, iterq, iterq2 As Integer
-        itera = 1
-        iter = 1
-        iterq = 1
-        iterq2 = 1
+        itera = 0
+        iter = 0
+        iterq = 0
+        iterq2 = 0
 
         Do While scoreMatrix(i, j) > 0
             If scoreMatrix(i - 1, j - 1) = 0 And scoreMatrix(i - 1, j) = 0 And scoreMatrix(i, j - 1) = 0 Then
@@ -4562,6 +4573,7 @@ Public Module Bioinfo
             End If
 
         Loop While Not sr.EndOfStream
+        sr.Close()
 
         ReDim Preserve fseresult(i - 1)
         Return fseresult
@@ -4618,6 +4630,7 @@ Public Module Bioinfo
             End If
 
         Loop While Not sr.EndOfStream
+        sr.Close()
 
         ReDim Preserve fseresult(i - 1)
         Return fseresult
@@ -4967,9 +4980,9 @@ Public Module Bioinfo
                 j += 1
                 For d = 1 To 4
                     fastq(d) = sr2.ReadLine
-                    If fastq(d).Length = 0 Then
+                    If Len(fastq(d)) = 0 Then
                         Console.WriteLine("Empty line detected. Aborting. " & k.ToString & " reads processed.")
-                        Exit For
+                        GoTo Aborted
 
                     End If
                 Next
@@ -4986,6 +4999,7 @@ Public Module Bioinfo
 
         Console.WriteLine("No problem. " & k.ToString & " reads processed.")
 
+Aborted:
         br1.Close()
         sr1.Close()
         sr2.Close()

@@ -1301,7 +1301,9 @@ RedoSR:
                         For i = 0 To windowN - 1
                             Seedid0(i) = 0
                             For j = 0 To seedlen - 1
-                                Seedid0(i) += Four(j) * ntIndex(fastqseq(K)(i * seedlen + j))
+                                c1 = CByte(ntIndex(fastqseq(K)(i * seedlen + j)))
+                                If c1 > 3 Then c1 = 0
+                                Seedid0(i) += Four(j) * c1
                             Next j
                             SeedPosition(i) = i * seedlen
                         Next i
@@ -1310,7 +1312,7 @@ RedoSR:
                             Seedid0(i) = 0
                             For j = 0 To seedlen - 1
                                 c1 = CByte(ntIndex(fastqseq(K)(i * seedlen + j))) 'get the current byte of the DNA string, need to be transformed into numeric code
-                                If c1 > 4 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
+                                If c1 > 3 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
                                 Seedid0(i) += Four(j) * c1 ' pow(4,k) '((int) (c)) * pow(4,k)
                             Next j
                             SeedPosition(i) = i * seedlen
@@ -1318,7 +1320,7 @@ RedoSR:
                         Seedid0(windowN - 1) = 0
                         For j = 0 To seedlen - 1
                             c1 = CByte(ntIndex(fastqseq(K)(L1 - seedlen + j))) 'get the current byte of the DNA string, need to be transformed into numeric code
-                            If c1 > 4 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
+                            If c1 > 3 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
                             Seedid0(windowN - 1) += Four(j) * c1 ' pow(4,k) '((int) (c)) * pow(4,k)
                         Next j
                         ' The extra seed starts L1 - seedlen bases into the read, not i * seedlen.
@@ -1331,7 +1333,9 @@ RedoSR:
                         For i = 0 To windowN - 1
                             Seedid4(i) = 0
                             For j = 0 To seedlen - 1
-                                Seedid4(i) += Four(j) * ntIndex(fastqseq_r(K)(i * seedlen + j))
+                                c1 = CByte(ntIndex(fastqseq_r(K)(i * seedlen + j)))
+                                If c1 > 3 Then c1 = 0
+                                Seedid4(i) += Four(j) * c1
                             Next j
                             SeedPosition_r(i) = i * seedlen
                         Next i
@@ -1340,7 +1344,7 @@ RedoSR:
                             Seedid4(i) = 0
                             For j = 0 To seedlen - 1
                                 c1 = CByte(ntIndex(fastqseq_r(K)(i * seedlen + j))) 'get the current byte of the DNA string, need to be transformed into numeric code
-                                If c1 > 4 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
+                                If c1 > 3 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
                                 Seedid4(i) += Four(j) * c1 ' pow(4,k) '((int) (c)) * pow(4,k)
                             Next j
                             SeedPosition_r(i) = i * seedlen
@@ -1348,7 +1352,7 @@ RedoSR:
                         Seedid4(windowN - 1) = 0
                         For j = 0 To seedlen - 1
                             c1 = CByte(ntIndex(fastqseq_r(K)(L1 - seedlen + j))) 'get the current byte of the DNA string, need to be transformed into numeric code
-                            If c1 > 4 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
+                            If c1 > 3 Then c1 = 0 'transform the unknown letters into A, this is indeed not good, need a better design!!!
                             Seedid4(windowN - 1) += Four(j) * c1 ' pow(4,k) '((int) (c)) * pow(4,k)
                         Next j
                         SeedPosition_r(windowN - 1) = L1 - seedlen
@@ -1439,6 +1443,8 @@ RedoSR:
                             Next 'k2
                         End If
                     Next i
+                    ' Only the j hits kept by the filter are sorted and counted.
+                    n1 = j
 
                     'Sort the list of B5
                     Select Case sortMode
@@ -1493,6 +1499,7 @@ RedoSR:
                             Next 'k2
                         End If 'p2(i)
                     Next i
+                    n2 = j
                     'Sort the list of B6
                     Select Case sortMode
                         Case 0
@@ -1632,10 +1639,11 @@ RedoSR:
                 If Ureverse AndAlso n2 > 0 Then
                     For i = 0 To n4
                         If But1(i) >= d7 Then
-                            ' Reverse-strand peaks are stored negated, so the sign carries the
-                            ' strand. Downstream code tests for >= 0 to choose between the forward
-                            ' and reverse read.
-                            Peak(peakN) = -Peak1(i)
+                            ' Reverse-strand peaks are stored bitwise negated (-1 - value), so the
+                            ' sign carries the strand even at position 0 of the first reference.
+                            ' Downstream code tests for >= 0 to choose between the forward and
+                            ' reverse read.
+                            Peak(peakN) = Not Peak1(i)
                             PeakBut(peakN) = But1(i)
                             peakN += 1
                         End If
@@ -1657,7 +1665,7 @@ RedoSR:
                         p6(0) = PeakBut(0) 'Number of Seeds in a peak
                         d(0) = 1
                         If peakN > 0 Then
-                            For i = 1 To peakN
+                            For i = 1 To peakN - 1
                                 If PeakBut(i) = PeakBut(i - 1) Then
                                     d(k1) += 1
                                 Else
@@ -1681,8 +1689,8 @@ OutForPeak:
                                         refIdx = CInt((Peak(L) And High4Mask) / &H100000000)   'RefID
                                         refPos = CInt(Peak(L) And Low4Mask)  'SeedPosition in the ref
                                     Else
-                                        refIdx = CInt((-Peak(L) And High4Mask) / &H100000000)    'RefID
-                                        refPos = CInt(-Peak(L) And Low4Mask)  'SeedPosition in the ref
+                                        refIdx = CInt((Not Peak(L) And High4Mask) / &H100000000)    'RefID
+                                        refPos = CInt(Not Peak(L) And Low4Mask)  'SeedPosition in the ref
                                     End If
                                 Catch ex As Exception
                                     Console.WriteLine("Error:" & K.ToString & "   k=" & L.ToString)
@@ -1782,8 +1790,8 @@ nexts:
                                         refPos = CInt(gChoi(j) And Low4Mask)  'SeedPosition in the ref
                                         k3 = 0
                                     Else
-                                        refIdx = CInt((-gChoi(j) And High4Mask) / &H100000000)    'RefID
-                                        refPos = CInt(-gChoi(j) And Low4Mask)  'SeedPosition in the ref
+                                        refIdx = CInt((Not gChoi(j) And High4Mask) / &H100000000)    'RefID
+                                        refPos = CInt(Not gChoi(j) And Low4Mask)  'SeedPosition in the ref
                                         k3 = 1
                                     End If
 
@@ -2055,7 +2063,7 @@ LastStep:
         If nq > maxReadLength Then nq = maxReadLength
         ' Each row's cell just right of the band is set to 0, because the next row reads it as its
         ' insert neighbour.
-        For i = 1 To nq + 1
+        For i = 1 To nq
             s(i)(i + l + 1) = 0
         Next i
         nr -= 1

@@ -296,8 +296,8 @@ Module VBFunction
             Loop Until My.Computer.FileSystem.DirectoryExists(path)
         Else
             ' Files in every subfolder are deleted first, with read-only ones reset to Normal, so
-            ' the recursive directory delete below meets no read-only files. Failures here are
-            ' swallowed, and a file that still cannot be deleted makes Directory.Delete throw.
+            ' the recursive directory delete below meets no read-only files. A file that still
+            ' cannot be deleted makes the call throw.
             For Each s As String In My.Computer.FileSystem.GetFiles(path, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
                 Try
                     File.Delete(s)
@@ -307,6 +307,7 @@ Module VBFunction
                         File.SetAttributes(s, FileAttributes.Normal)
                         File.Delete(s)
                     Catch ex2 As Exception
+                        Throw
                     End Try
                 End Try
             Next
@@ -316,13 +317,14 @@ Module VBFunction
         End If
     End Sub
     ''' <summary>
-    ''' Empty segments are dropped and a '\' is appended, so "C:\\data" is checked as "C:\data\".
+    ''' Leading separators stay, later empty segments are dropped and a '\' is appended, so
+    ''' "C:\\data" is checked as "C:\data\" and "\\srv\share" as "\\srv\share\".
     ''' </summary>
     Public Function isDirExist(ByVal strPath As String) As Boolean
         '各部ごとに配列に格納
         Dim strDir As String() = strPath.Split("\"c)
         '末尾に\マークをつける
-        strPath = String.Empty
+        strPath = strPath.Substring(0, strPath.Length - strPath.TrimStart("\"c).Length)
         For i As Integer = 0 To strDir.Length - 1
             If strDir(i) <> "" Then
                 strPath &= strDir(i) & "\"
@@ -820,7 +822,7 @@ Module VBFunction
         input(second) = temp
     End Sub
     Private Sub swap(ByVal input() As UInt32, ByVal first As Integer, ByVal second As Integer)
-        Dim temp As Integer = input(first)
+        Dim temp As UInt32 = input(first)
         input(first) = input(second)
         input(second) = temp
     End Sub
@@ -876,12 +878,13 @@ Module VBFunction
             End If
             i = min
             j = max
-            ' Hole-filling partition. j scans down for a value below mval and moves it into the
+            ' Hole-filling partition. j scans down for a value not above mval and moves it into the
             ' hole at i. i then scans up for a value not below mval and moves it into the hole at
-            ' j. When the scans meet, the pivot fills the last hole, with smaller values to its
-            ' left and the rest to its right.
+            ' j, and j steps past it. Both scans stop at values equal to mval, so a run of equal
+            ' values is split near its middle. When the scans meet, the pivot fills the last hole,
+            ' with values up to mval to its left and values from mval up to its right.
             Do
-                While list(j) >= mval
+                While list(j) > mval
                     j -= 1
                     If j <= i Then Exit While
                 End While
@@ -900,6 +903,7 @@ Module VBFunction
                         Exit Do
                     Else
                         list(j) = list(i)
+                        j -= 1
                     End If
                 End If
             Loop
@@ -1745,7 +1749,7 @@ Module VBFunction
         Dim width As Integer
 
         Dim i As Integer, j As Integer, k As Integer, l As Integer, m As Integer, mr As Integer, endL As Integer, endR As Integer
-        Dim tmpArray(0 To n - 1) As Integer, dataR(0 To n - 1) As Integer, tmpArrayB(0 To n - 1) As UInt32, dataRB(0 To n - 1) As UInt32
+        Dim tmpArray(0 To n - 1) As UInt32, dataR(0 To n - 1) As UInt32, tmpArrayB(0 To n - 1) As UInt32, dataRB(0 To n - 1) As UInt32
 
         ' 反復するステップ数の管理
         width = 1

@@ -68,8 +68,9 @@ Public Class JobTests
         WriteReads("reads.fq", "FASTQ", {New Cut With {.Name = "del", .Seq = del}, New Cut With {.Name = "ins", .Seq = ins},
                                          New Cut With {.Name = "delR", .Seq = RevComp(del)}})
 
+        ' With -L50 the reads are as long as the longest read allowed.
         For Each sw In {"--indel", "-I1"}
-            RunMapper("-Rref.fa", "-Dreads.fq", "-S10", sw)
+            RunMapper("-Rref.fa", "-Dreads.fq", "-S10", sw, If(sw = "-I1", "-L50", "-L1000"))
             Dim hits As Dictionary(Of String, Hit) = ReadHits("reads-ref.fanse3")
 
             Assert.Equal({"F", RefHeaders(0), "4000"}, {hits("del").Strand, hits("del").RefName, hits("del").Positions})

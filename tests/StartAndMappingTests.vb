@@ -34,6 +34,26 @@ Public Class StartAndMappingTests
         AssertHits(ReadHits("reads-ref.fanse3"), reads, {"r1", "r2"})
     End Sub
 
+    ''' <summary>
+    ''' A letter other than A, C, G and T (here the gap sign) counts as a mismatch, whether the read
+    ''' length is a multiple of the seed length or not.
+    ''' </summary>
+    <Fact>
+    Sub ReadsWithOtherLettersMap()
+        Dim refs() As String = StandardRefs()
+        NewFolder()
+        WriteFastaRef("ref.fa", {"r1", "r2"}, refs)
+        Dim reads As New List(Of Cut) From {CutRead("tiled", refs, 0, 5000, 50, False, 9), CutRead("overlap", refs, 1, 7000, 53, False, 9)}
+        For Each r In reads
+            r.Seq = r.Seq.Remove(9, 1).Insert(9, "-")
+        Next
+        WriteReads("reads.fq", "FASTQ", reads)
+
+        RunMapper("-Rref.fa", "-Dreads.fq", "-S10")
+
+        AssertHits(ReadHits("reads-ref.fanse3"), reads, {"r1", "r2"})
+    End Sub
+
     <Fact>
     Sub StartShowsBannerThenExpiryEndsRun()
         Dim cuts As List(Of Cut) = Nothing, randoms As List(Of Cut) = Nothing
