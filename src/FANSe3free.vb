@@ -1686,10 +1686,10 @@ OutForPeak:
                                     If Peak(L) >= 0 Then
                                         ' This unpacks the packed diagonal into the reference ID
                                         ' and the start position.
-                                        refIdx = CInt((Peak(L) And High4Mask) / &H100000000)   'RefID
+                                        refIdx = CInt((Peak(L) And High4Mask) / High4Base)   'RefID
                                         refPos = CInt(Peak(L) And Low4Mask)  'SeedPosition in the ref
                                     Else
-                                        refIdx = CInt((Not Peak(L) And High4Mask) / &H100000000)    'RefID
+                                        refIdx = CInt((Not Peak(L) And High4Mask) / High4Base)    'RefID
                                         refPos = CInt(Not Peak(L) And Low4Mask)  'SeedPosition in the ref
                                     End If
                                 Catch ex As Exception
@@ -1786,11 +1786,11 @@ nexts:
 
                                 For j = 0 To k8 - 1 'All multi-mapping is reported here
                                     If gChoi(j) >= 0 Then
-                                        refIdx = CInt((gChoi(j) And High4Mask) / &H100000000) 'RefID
+                                        refIdx = CInt((gChoi(j) And High4Mask) / High4Base) 'RefID
                                         refPos = CInt(gChoi(j) And Low4Mask)  'SeedPosition in the ref
                                         k3 = 0
                                     Else
-                                        refIdx = CInt((Not gChoi(j) And High4Mask) / &H100000000)    'RefID
+                                        refIdx = CInt((Not gChoi(j) And High4Mask) / High4Base)    'RefID
                                         refPos = CInt(Not gChoi(j) And Low4Mask)  'SeedPosition in the ref
                                         k3 = 1
                                     End If
