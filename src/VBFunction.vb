@@ -194,9 +194,9 @@ Module VBFunction
     Public Function ByteIndexOf(ByRef b() As Byte, ByVal query As Byte, ByVal start As Integer) As Integer
         ' The search runs from start to the last index. A start past the end returns -1, and a
         ' negative start throws.
-        Dim min As Integer = b.GetUpperBound(0)
-        If start > min Then Return -1
-        For i As Integer = start To min
+        Dim maxb As Integer = b.GetUpperBound(0)
+        If start > maxb Then Return -1
+        For i As Integer = start To maxb
             If b(i) = query Then Return i
         Next
         Return -1
@@ -482,8 +482,8 @@ Module VBFunction
         ' Counts LF only, so a last line without LF is not counted: "a\nb" gives 1. Files up to
         ' 100,000,000 bytes are read whole as bytes. Larger files are decoded in chunks of
         ' 100,000,000 chars, a buffer of about 200 MB.
-        Dim verbose As Integer = 100000000
-        If FileLen(fname) <= verbose Then
+        Dim chunkSize As Integer = 100000000
+        If FileLen(fname) <= chunkSize Then
             Dim b() As Byte = System.IO.File.ReadAllBytes(fname), maxb As Integer = b.GetUpperBound(0), n As Integer = 0
             For i As Integer = 0 To maxb
                 If b(i) = 10 Then n += 1 '改行コード
@@ -492,10 +492,10 @@ Module VBFunction
         End If
         Dim fs As New System.IO.FileStream(fname, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
         Dim sr As New System.IO.StreamReader(fs), m As Integer = 0
-        Dim c(0 To verbose - 1) As Char
+        Dim c(0 To chunkSize - 1) As Char
         Do Until sr.EndOfStream
             ' Read may return fewer chars than asked, so only the first k + 1 are scanned.
-            Dim k As Integer = sr.Read(c, 0, verbose) - 1
+            Dim k As Integer = sr.Read(c, 0, chunkSize) - 1
             For i As Integer = 0 To k
                 If CStr(c(i)) = vbLf Then m += 1 '改行コード
             Next
