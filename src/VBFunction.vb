@@ -141,15 +141,14 @@ Module VBFunction
         ' flagged. Example: {"a","b","a"} gives m = 2, then 1, and the result {"a","b"}.
         If flg(L) = True Then m -= 1
         If m < 0 Then m = 0
-        ' s refers to the same array as aout.
-        Dim aout(0 To m) As String, s As String() = aout, k As Integer = 0
+        Dim aout(0 To m) As String, k As Integer = 0
         For i = 0 To L
             If flg(i) = False Then
-                s(k) = a(i)
+                aout(k) = a(i)
                 k += 1
             End If
         Next
-        Return s
+        Return aout
     End Function
     ''' <summary>
     ''' 文字列のタイプを判断
@@ -1820,7 +1819,7 @@ Module VBFunction
     Public Sub MergeSortIP(ByRef a() As Integer, Optional ByVal L As Integer = 0, Optional ByVal R As Integer = 0)
         ' R = 0 stands for the last index, so a caller cannot ask for a range that ends at index
         ' 0. Ranges of 31 elements or fewer (R - L <= 30) go to insertion sort.
-        If R = 0 Then R = CInt(a.GetUpperBound(0))
+        If R = 0 Then R = a.GetUpperBound(0)
         If R - L > 30 Then
             Dim M As Integer = CInt((R + L) / 2)
             MergeSortIP(a, L, M)
@@ -1846,7 +1845,7 @@ Module VBFunction
         End If
     End Sub
     Public Sub MergeSortIP(ByRef a() As Long, Optional ByVal L As Integer = 0, Optional ByVal R As Integer = 0)
-        If R = 0 Then R = CInt(a.GetUpperBound(0))
+        If R = 0 Then R = a.GetUpperBound(0)
         If R - L > 30 Then
             Dim M As Integer = CInt((R + L) / 2)
             MergeSortIP(a, L, M)
