@@ -1185,7 +1185,7 @@ Public Module Bioinfo
         Dim fs As FileStream
         Dim sr As StreamReader
         Dim ridx As NCBIbacteriaAnnotationStru()
-        Dim l As String, ltrim As String, featureType As String
+        Dim l As String, ltrim As String, geneIDquoted As String
         Dim content As String, p1 As Integer
         Dim se As StartEndComplimentStru
 
@@ -1237,8 +1237,8 @@ Public Module Bioinfo
                     ' '/db_xref="GeneID:12345"' gives "12345".
                     If content.StartsWith("/db_xref=""GeneID:") Then
                         p1 = content.IndexOf(":")
-                        featureType = Mid(content, p1 + 2)
-                        ridx(i).geneID = Mid(featureType, 1, featureType.Length - 1)
+                        geneIDquoted = Mid(content, p1 + 2)
+                        ridx(i).geneID = Mid(geneIDquoted, 1, geneIDquoted.Length - 1)
                     End If
                     If content.StartsWith("/product=") Then
                         ridx(i).Product = GetQuoteContent(content)
@@ -2195,7 +2195,7 @@ Public Module Bioinfo
 
         'alignment without gaps: the shorter sequence is slid along the longer one,
         'the position with the fewest mismatches is taken.
-        Dim i, j, d, s, iBest, f As Integer, Lpla, LnegL As Integer, gain As Boolean = False
+        Dim i, j, d, s, iBest, f As Integer, bestMismatch, maxOffset As Integer, swapped As Boolean = False
 
         Dim c As String
 
@@ -2204,7 +2204,7 @@ Public Module Bioinfo
         ' Inputs are swapped so seq1 is the longer. The swap is undone at the end, so result seq1
         ' and seq2 follow the caller's order.
         If d < f Then
-            gain = True
+            swapped = True
             c = seq1
             seq1 = seq2
             seq2 = c
@@ -2212,18 +2212,18 @@ Public Module Bioinfo
             f = seq2.Length
         End If
 
-        ' Lpla starts at the longer length, which no mismatch count can exceed. With equal-length
-        ' inputs that mismatch everywhere, iBest stays 0.
-        Lpla = d
-        LnegL = d - f
+        ' bestMismatch starts at the longer length, which no mismatch count can exceed. With
+        ' equal-length inputs that mismatch everywhere, iBest stays 0.
+        bestMismatch = d
+        maxOffset = d - f
 
-        For i = 0 To LnegL
+        For i = 0 To maxOffset
             s = 0
             For j = 0 To f - 1
                 If UCase(seq1(i + j)) <> UCase(seq2(j)) Then s += 1
             Next
-            If s < Lpla Then
-                Lpla = s
+            If s < bestMismatch Then
+                bestMismatch = s
                 iBest = i
             End If
         Next
@@ -2253,7 +2253,7 @@ Public Module Bioinfo
         ' gives 0 / 0, which is NaN.
         FastPairwiseAlignment.score = FastPairwiseAlignment.match / f
 
-        If gain Then
+        If swapped Then
             c = FastPairwiseAlignment.seq1
             FastPairwiseAlignment.seq1 = FastPairwiseAlignment.seq2
             FastPairwiseAlignment.seq2 = c
