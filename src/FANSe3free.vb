@@ -1154,10 +1154,10 @@ RedoFastq:
             End If
 
             Console.Write(" reads=" & TotalReadCount & " mapped=" & MappedReadCount.Sum & " (" & Format(MappedReadCount.Sum / TotalReadCount, "0.0%") & ") " & toc().ToString) 'Mapping finished.
-            Console.WriteLine(" Speed=" & Format(CDbl(TotalReadCount) / toc_second() * 60 / 1000000, "0.00") & "M reads/min") 'Mapping finished.
+            Console.WriteLine(" Speed=" & Format(TotalReadCount / toc_second() * 60 / 1000000, "0.00") & "M reads/min") 'Mapping finished.
 
             swlog.Write(" reads=" & TotalReadCount & " mapped=" & MappedReadCount.Sum & " (" & Format(MappedReadCount.Sum / TotalReadCount, "0.0%") & ") " & toc().ToString) 'Mapping finished.
-            swlog.WriteLine(" Speed=" & Int(CDbl(TotalReadCount) / toc_second() * 60) & " reads/min")
+            swlog.WriteLine(" Speed=" & Int(TotalReadCount / toc_second() * 60) & " reads/min")
             If InputFormat = "FQB" Then Exit Do
         Loop
 RedoSR:
@@ -1947,7 +1947,7 @@ LastStep:
         GetInsLength = 1
         For i = anfang + 1 To s.Length - 1
             If Char.IsUpper(s(i)) = False Then Exit For
-            GetInsLength += CByte(1)
+            GetInsLength += 1
         Next i
     End Function
 
@@ -2021,15 +2021,15 @@ LastStep:
         For k = 0 To s.Length - 1
             Select Case c(k)
                 Case 65
-                    b(k) = CByte(1)
+                    b(k) = 1
                 Case 84
-                    b(k) = CByte(2)
+                    b(k) = 2
                 Case 67
-                    b(k) = CByte(3)
+                    b(k) = 3
                 Case 71
-                    b(k) = CByte(4)
+                    b(k) = 4
                 Case Else
-                    b(k) = CByte(5)
+                    b(k) = 5
             End Select
         Next
         Return b
